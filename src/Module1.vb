@@ -33,14 +33,15 @@ Module Module1
     Friend BolRebootNen As Boolean = False
     Friend BolRebootPro As Boolean = False
     Dim NetBFailed As Boolean = False
+    Friend UpdateURL As String = If(Environment.GetEnvironmentVariable("UPDATE_URL"), "https://updates.vendor.example/ai" & VersionNendo & "/idea" & VersionNendo & ".dezip")
 
     Friend ValueofProgress As Integer = 0
     Sub Main()
         'ユーザーが管理者権限があしているかをチェック
         Dim bolAdmin As Boolean
-        Dim winID As Security.Principal.WindowsIdentity = Security.Principal.WindowsIdentity.GetCurrent()
+        Dim winID As System.Security.Principal.WindowsIdentity = System.Security.Principal.WindowsIdentity.GetCurrent()
         'ユーザーの所属するロールを示すWindowsPrincipalオブジェクトを取得する
-        Dim winPrincipal As Security.Principal.WindowsPrincipal _
+        Dim winPrincipal As System.Security.Principal.WindowsPrincipal _
             = New System.Security.Principal.WindowsPrincipal(winID)
         '管理者かどうかを調べる
         bolAdmin = winPrincipal.IsInRole( _
@@ -324,7 +325,7 @@ Module Module1
                                                ByRef key As Byte(), ByVal blockSize As Integer, ByRef iv As Byte())
         Dim salt As Byte() = enc.GetBytes(saltstr)
         'Initialize a Rfc2898DeriveBytes object for key derivation.
-        Dim deriveBytes As Security.Cryptography.Rfc2898DeriveBytes =
+        Dim deriveBytes As System.Security.Cryptography.Rfc2898DeriveBytes =
             New System.Security.Cryptography.Rfc2898DeriveBytes(password, salt)
         'iteration回数を指定する。1000以上を推奨
         deriveBytes.IterationCount = 999
@@ -506,6 +507,9 @@ Module Module1
         SaveSetting(ConRegName, "Boot", "ActionPro", "0")
         SaveSetting(ConRegName, "Boot", "ActionNen", "0")
     End Sub
+    Friend Sub Log(message As String)
+        File.AppendAllText(Path.Combine(Path.GetTempPath, VersionOfSoft & ".log"), Now.ToString("yyyy/MM/dd HH:mm:ss") & " " & message.Replace(vbCrLf, " ") & vbCrLf)
+    End Sub
 
     Public Async Function SAVEFILE_DECRYPT(Filelocationpath As String, writebytes As Byte(), password_str As String, salt_str As String) As Task
         Dim bin2 As Byte() = writebytes
@@ -556,7 +560,7 @@ Module Module1
 
 
                     Using stream As New IO.FileStream(wktempstr, IO.FileMode.OpenOrCreate)
-                        Dim wktemp As IO.MemoryStream = New IO.MemoryStream(wc.DownloadData(New Uri("https://updates.vendor.example/ai" & VersionNendo & "/idea" & VersionNendo & ".dezip")))
+                        Dim wktemp As IO.MemoryStream = New IO.MemoryStream(wc.DownloadData(New Uri(UpdateURL)))
                         wktemp.CopyTo(stream)
                         wktemp.Flush()
                         stream.Close()
