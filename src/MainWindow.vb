@@ -31,7 +31,7 @@ Public Class MainWindow
         Loop
         ProgressBar1.Value = ValueofProgress
         TextBoxStatus.Text = STRUpdateStatus
-        ButtonUpdate.Enabled = checking.Result <> -1 AndAlso NewOne
+        ButtonUpdate.Enabled = NewOne
         ButtonCheck.Enabled = True
     End Sub
 
