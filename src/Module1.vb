@@ -218,8 +218,8 @@ Module Module1
                                 End If
                                 If IsOk = False Then data.ExtractToFile(Path.Combine(tmpInstalledFolderPath, ViewSoft), True)
                             Else
-                                If File.Exists(Path.Combine(tmpInstalledFolderPath, data.Name)) Then
-                                    If data.LastWriteTime.DateTime > File.GetLastWriteTime(Path.Combine(tmpInstalledFolderPath, data.Name)) Then
+                                If File.Exists(Path.Combine(tmpInstalledFolderPath, data.FullName)) Then
+                                    If data.LastWriteTime.DateTime > File.GetLastWriteTime(Path.Combine(tmpInstalledFolderPath, data.FullName)) Then
                                     Else
                                         'ファイルが更新されていない。
                                         IsOk = True
@@ -228,6 +228,7 @@ Module Module1
                                 If IsOk = False Then
                                     Dim destPath As String = Path.GetFullPath(Path.Combine(tmpInstalledFolderPath, data.FullName))
                                     If IsInsideFolder(tmpInstalledFolderPath, destPath) Then
+                                        Directory.CreateDirectory(Path.GetDirectoryName(destPath))
                                         data.ExtractToFile(destPath, True)
                                         NewFileStatus = True
                                     End If
@@ -369,6 +370,7 @@ Module Module1
             ValueofProgress = 10
             Try
                 Dim wktempstr As String = Path.Combine(Path.GetTempPath, VersionOfSoft & ".dezip")
+                If File.Exists(wktempstr) Then File.Delete(wktempstr)
                 If BolNetwork Then
                     Try
                         ValueofProgress = 30
@@ -399,8 +401,8 @@ Module Module1
                         ElseIf data.Name = ViewSoft Then
                             Viewdate = data.LastWriteTime.DateTime
                         Else
-                            If File.Exists(Path.Combine(tmpInstalledFolderPath, data.Name)) Then
-                                If File.GetLastWriteTimeUtc(Path.Combine(tmpInstalledFolderPath, data.Name)) < data.LastWriteTime.UtcDateTime Then
+                            If File.Exists(Path.Combine(tmpInstalledFolderPath, data.FullName)) Then
+                                If File.GetLastWriteTimeUtc(Path.Combine(tmpInstalledFolderPath, data.FullName)) < data.LastWriteTime.UtcDateTime Then
                                     NewFileStatus = True
                                 Else
                                     'ファイルが更新されていない。
@@ -428,7 +430,7 @@ Module Module1
 
             Catch ex As Exception
                 ValueofProgress = 100
-                SuccessStr = "アップデートのチェックに" & ConSTRFailed
+                SuccessStr = "アップデートのチェック" & ConSTRFailed
                 Return -1
             End Try
 
@@ -565,7 +567,6 @@ Module Module1
                         wktemp.Flush()
                         stream.Close()
                     End Using
-                    wc.Dispose()
                     NetBFailed = False
                     Exit While
                 Catch ex As Exception
@@ -587,6 +588,7 @@ Module Module1
                 End Try
 
             End While
+            wc.Dispose()
 
         Catch exbase As Exception
             NetBFailed = True

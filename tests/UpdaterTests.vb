@@ -65,6 +65,8 @@ Public Class UpdaterTests
     <Fact>
     Public Sub CheckFallsBackToBundledPackageWhenServerIsDown()
         UpdateURL = "http://127.0.0.1:18453/ai2024/idea2024.dezip"
+        ' A longer package file, as an update that failed leaves it in the temp folder.
+        File.WriteAllBytes(Path.Combine(Path.GetTempPath, VersionOfSoft & ".dezip"), New Byte(99) {})
         Dim NewOne As Boolean = False
         Dim text As String = ""
         Assert.Equal(2, CheckUpdates(NewFolder(), NewOne, text))
@@ -126,7 +128,7 @@ Public Class UpdaterTests
 
         File.WriteAllBytes(Path.Combine(install, "package"), {1, 2, 3, 4, 5})
         Assert.Equal(-1, CheckUpdates(install, NewOne, text))
-        Assert.Equal("アップデートのチェックに" & ConSTRFailed, text)
+        Assert.Equal("アップデートのチェックに失敗しました。", text)
 
         Assert.False(DoUpdate(Path.Combine(install, "missing"), NewOne, text, True))
     End Sub
