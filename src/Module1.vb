@@ -50,21 +50,21 @@ Module Module1
         Dim app As String() = Environment.GetCommandLineArgs()
 
 
-        Dim targetProcessName As Process() = System.Diagnostics.Process.GetProcessesByName(Application.ProductName)
+        Dim targetProcesses As Process() = System.Diagnostics.Process.GetProcessesByName(Application.ProductName)
 
         Dim BolAppStarted As Boolean = False
         'すでにアップデーターが起動しているかどうかを確認
-        If Not targetProcessName Is Nothing AndAlso targetProcessName.Length > 1 Then
+        If Not targetProcesses Is Nothing AndAlso targetProcesses.Length > 1 Then
             Try
-                For Each app3 In targetProcessName
+                For Each targetProcess In targetProcesses
                     Try
-                        If app3.Id <> Process.GetCurrentProcess.Id Then
-                            AppActivate(app3.Id)
+                        If targetProcess.Id <> Process.GetCurrentProcess.Id Then
+                            AppActivate(targetProcess.Id)
                         End If
                     Catch ex As Exception
 
                     End Try
-                    If (app3.MainWindowTitle.Contains(ConSTRAdmin) OrElse app3.Id = Process.GetCurrentProcess.Id) AndAlso bolAdmin Then
+                    If (targetProcess.MainWindowTitle.Contains(ConSTRAdmin) OrElse targetProcess.Id = Process.GetCurrentProcess.Id) AndAlso bolAdmin Then
                         BolAppStarted = True
                     End If
                 Next
