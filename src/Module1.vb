@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Net
-Imports System.Collections.ObjectModel
 Imports System.Runtime.InteropServices.Marshal
 Imports System.Security.Cryptography
 Imports System.Threading
@@ -112,14 +111,12 @@ Module Module1
         Dim tmpInstalledFolderPath As String = ""
         Dim Prosoftdate As DateTime
         Dim Nendate As DateTime
-        Dim Viewdate As DateTime
         Dim NewFileStatus As Boolean = False
         Dim ProLastModified As Boolean = False
         Dim NenLastModified As Boolean = False
         Dim ProSoftWriteTime As DateTime
         Dim NenSoftWriteTime As DateTime
         Dim ViewSoftWriteTime As DateTime
-        Dim Templat As Integer = 0
         Dim BolNetwork As Boolean = NetworkInformation.NetworkInterface.GetIsNetworkAvailable
         SuccessStr = ""
         Try
@@ -165,8 +162,7 @@ Module Module1
                     If File.Exists(wktempstr) Then File.Delete(wktempstr)
                     If BolNetwork Then
                         Try
-                            Dim task = DownloadFileSync(wktempstr)
-                            task.Wait()
+                            DownloadFileSync(wktempstr).Wait()
 
                         Catch ex As Exception
                             NetBFailed = True
@@ -174,19 +170,16 @@ Module Module1
                     End If
                     If BolNetwork = False OrElse NetBFailed = True Then
                         If supressMSG Then Exit Try
-                        Dim TempRes As Byte() = My.Resources.idea2024
                         Dim wktw As New BinaryWriter(File.Open(wktempstr, FileMode.OpenOrCreate))
-                        wktw.Write(TempRes)
+                        wktw.Write(My.Resources.idea2024)
                         wktw.Close()
                     End If
 
-                    Dim task2 = SAVEFILE_DECRYPT(wktempstr, File.ReadAllBytes(wktempstr), "DECRYPT_PASSWORD_PLACEHOLDER", "DECRYPT_SALT_PLACEHOLDER")
-                    task2.Wait()
+                    SAVEFILE_DECRYPT(wktempstr, File.ReadAllBytes(wktempstr), "DECRYPT_PASSWORD_PLACEHOLDER", "DECRYPT_SALT_PLACEHOLDER").Wait()
                     GC.Collect()
 
                     Using zip As ZipArchive = ZipFile.OpenRead(wktempstr)
-                        Dim zipList As ReadOnlyCollection(Of ZipArchiveEntry) = zip.Entries
-                        For Each data As ZipArchiveEntry In zipList
+                        For Each data As ZipArchiveEntry In zip.Entries
                             Dim IsOk As Boolean = False
                             If data.Name = Prosoft Then
                                 If File.Exists(Path.Combine(tmpInstalledFolderPath, Prosoft)) Then
@@ -374,26 +367,22 @@ Module Module1
                 If BolNetwork Then
                     Try
                         ValueofProgress = 30
-                        Dim task = DownloadFileSync(wktempstr)
-                        task.Wait()
+                        DownloadFileSync(wktempstr).Wait()
                     Catch ex As Exception
                         NetBFailed = True
                         BolNetwork = False
                     End Try
                 End If
                 If BolNetwork = False OrElse NetBFailed = True Then
-                    Dim TempRes As Byte() = My.Resources.idea2024
                     Dim wktw As New BinaryWriter(File.Open(wktempstr, FileMode.OpenOrCreate))
-                    wktw.Write(TempRes)
+                    wktw.Write(My.Resources.idea2024)
                     wktw.Close()
                 End If
                 ValueofProgress = 70
-                Dim task2 = SAVEFILE_DECRYPT(wktempstr, File.ReadAllBytes(wktempstr), "DECRYPT_PASSWORD_PLACEHOLDER", "DECRYPT_SALT_PLACEHOLDER")
-                task2.Wait()
+                SAVEFILE_DECRYPT(wktempstr, File.ReadAllBytes(wktempstr), "DECRYPT_PASSWORD_PLACEHOLDER", "DECRYPT_SALT_PLACEHOLDER").Wait()
                 ValueofProgress = 90
                 Using zip As ZipArchive = ZipFile.OpenRead(wktempstr)
-                    Dim zipList As ReadOnlyCollection(Of ZipArchiveEntry) = zip.Entries
-                    For Each data As ZipArchiveEntry In zipList
+                    For Each data As ZipArchiveEntry In zip.Entries
                         If data.Name = Prosoft Then
                             Prosoftdate = data.LastWriteTime.DateTime
                         ElseIf data.Name = NenSoft Then
@@ -514,7 +503,6 @@ Module Module1
     End Sub
 
     Public Async Function SAVEFILE_DECRYPT(Filelocationpath As String, writebytes As Byte(), password_str As String, salt_str As String) As Task
-        Dim bin2 As Byte() = writebytes
         Dim key As Byte() = Nothing
         Dim iv As Byte() = Nothing
         GenerateKeyFromPassword(password_str, salt_str, System.Text.Encoding.UTF8, 256,
@@ -532,12 +520,12 @@ Module Module1
                 Using ms As System.IO.MemoryStream = New System.IO.MemoryStream
                     Using cs As System.Security.Cryptography.CryptoStream = New System.Security.Cryptography.CryptoStream(ms, decryptor, System.Security.Cryptography.CryptoStreamMode.Write)
                         Try
-                            cs.Write(bin2, 0, bin2.Length)
+                            cs.Write(writebytes, 0, writebytes.Length)
 
                         Catch ex As System.Exception
                         End Try
                     End Using
-                    bin2 = ms.ToArray()
+                    writebytes = ms.ToArray()
                 End Using
             End Using
         End Using
@@ -546,7 +534,7 @@ Module Module1
             File.Create(Filelocationpath).Close()
         End If
 
-        File.WriteAllBytes(Filelocationpath, bin2)
+        File.WriteAllBytes(Filelocationpath, writebytes)
     End Function
 
     Friend Async Function DownloadFileSync(wktempstr As String) As Task
